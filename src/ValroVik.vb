@@ -127,6 +127,7 @@ Public Class ValroVik
     Public Sub unzip(ByVal filename As String, ByVal targetdir As String, ByVal overwrite As Boolean, Optional ByVal password As String = "jaishriram")
 
         If CheckLicense = 1979 And licenseExpired = False Then
+            targetdir = Path.GetFullPath(targetdir)
             Dim ins As New ZipInputStream(File.OpenRead(filename))
             ' Set before any entry data is read so that encrypted entries can be decrypted.
             ins.Password = password
