@@ -246,14 +246,13 @@ Public Class ValroVik
     End Sub
 
     ''' <summary>
-    ''' Extracts next to the archive. targetdir is the archive path up to and including the last
-    ''' backslash, e.g. "d:\data\a.zip" gives "d:\data\". A name without a backslash gives an empty
-    ''' targetdir, which ResolveEntryPath treats as the current directory.
+    ''' Extracts next to the archive. targetdir is the folder of the archive's full path, e.g.
+    ''' "d:\data\a.zip" gives "d:\data", and a name without a folder gives the current directory.
     ''' </summary>
     Public Sub unzipWithoutTargetDir(ByVal filename As String, ByVal overwrite As Boolean, Optional ByVal password As String = "jaishriram")
 
         Dim targetdir As String = filename
-        targetdir = targetdir.Substring(0, targetdir.LastIndexOf("\") + 1)
+        targetdir = Path.GetDirectoryName(Path.GetFullPath(targetdir))
         If CheckLicense = 1979 And licenseExpired = False Then
             Dim ins As New ZipInputStream(File.OpenRead(filename))
             ins.Password = password
