@@ -36,7 +36,7 @@ Partial Public Class ZIP
             alFiles.Add(objFileInfo.FullName)
         Next
 
-        zipfiles.zipMfiles(alFiles, "D:\unzipped\unzip.zip", "jaishriram", 9)
+        zipfiles.zipMfiles(alFiles, "D:\unzipped\unzip.zip", ConfigurationManager.AppSettings("zipPassword"), 9)
         ' Reached only when zipping did not throw.
         MsgBox("Successfully Done")
     End Sub
@@ -44,7 +44,7 @@ Partial Public Class ZIP
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
         zipfiles.setLicense = 1979
         ' Overwrite is True, so existing files in the target folder are replaced.
-        zipfiles.unzip("d:\export1.zip", "d:\unzipped", True, "pc300gl")
+        zipfiles.unzip("d:\export1.zip", "d:\unzipped", True, ConfigurationManager.AppSettings("unzipPassword"))
         MsgBox("Successfully Done")
     End Sub
 End Class

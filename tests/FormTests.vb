@@ -49,12 +49,12 @@ Public Class FormTests
         File.WriteAllText(Path.Combine(drive, "unzipped", "b.txt"), "beta")
         File.WriteAllText(Path.Combine(drive, "unzipped", "c.dat"), "other")
         Click("Button1")
-        Assert.Equal("a.txt=alpha|b.txt=beta", ReadZip(Path.Combine(drive, "unzipped", "unzip.zip"), "jaishriram"))
+        Assert.Equal("a.txt=alpha|b.txt=beta", ReadZip(Path.Combine(drive, "unzipped", "unzip.zip"), "zip-setting"))
     End Sub
 
     <Fact>
     Public Sub UnzipButtonExtractsEveryEntryReplacingOldFiles()
-        MakeZip(Path.Combine(drive, "export1.zip"), "pc300gl", "a.txt", "new", "docs/", "", "docs/b.txt", "bee")
+        MakeZip(Path.Combine(drive, "export1.zip"), "unzip-setting", "a.txt", "new", "docs/", "", "docs/b.txt", "bee")
         File.WriteAllText(Path.Combine(drive, "unzipped", "a.txt"), "older and longer")
         Click("Button2")
         Assert.Equal("new", File.ReadAllText(Path.Combine(drive, "unzipped", "a.txt")))
